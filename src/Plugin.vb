@@ -593,9 +593,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                 soft.SetValue("Fontcolor", mArgbFontColor)
                 soft.SetValue("Fontname", mBaseFontName)
                 soft.SetValue("Fontsize", mBaseFontSize)
-                ' Registry value names are case-insensitive, so this is the same value
-                ' loadsettings reads as "DoubleFont".
-                soft.SetValue("Doublefont", IIf(mDoubleFont, 1, 0))
+                soft.SetValue("DoubleFont", IIf(mDoubleFont, 1, 0))
                 soft.SetValue("AlwaysVisible", IIf(mAlwaysVisible, 1, 0))
                 soft.SetValue("NextColumnX", mNextColumnX)
                 soft.Close()
