@@ -51,21 +51,17 @@ Public Class PluginTests
         Return session.Host.Actions.ChatLines.Select(Function(line) line.Text).ToArray()
     End Function
 
-    Private Shared Function Control(session As HostSession, name As String) As Object
-        Return session.Host.Views.Values.Single().Controls(name)
-    End Function
-
     <Fact>
     Public Sub LoginShowsTheInstallNoticeTheLabelsAndTheSettingsInTheView()
         Dim session = InstalledLogin()
         Assert.Contains(Chat(session), Function(line) line.Contains("detected a new install"))
         Assert.Equal({"Fast Missiles", "Leading Missiles"}, Labels(session))
-        Assert.Equal("14", Control(session, "txtFontSize").Text)
-        Assert.Equal("80", Control(session, "txtSpacing").Text)
-        Assert.Equal(0, Control(session, "cboFontColor").Selected)
-        Assert.Equal(0, Control(session, "cboFontName").Selected)
-        Assert.True(Control(session, "chkDoubleOutline").Checked)
-        Assert.True(Control(session, "chkAlwaysVisible").Checked)
+        Assert.Equal("14", session.Control("txtFontSize").Text)
+        Assert.Equal("80", session.Control("txtSpacing").Text)
+        Assert.Equal(0, session.Control("cboFontColor").Selected)
+        Assert.Equal(0, session.Control("cboFontName").Selected)
+        Assert.True(session.Control("chkDoubleOutline").Checked)
+        Assert.True(session.Control("chkAlwaysVisible").Checked)
     End Sub
 
     <Fact>
@@ -163,8 +159,8 @@ Public Class PluginTests
         Assert.Equal(("Courier New", 18, FontWeight.Bold, False), Hud(session).Font)
         Assert.Equal(Color.FromArgb(255, 255, 0, 0), Hud(session).Texts(0).Color)
         Assert.Equal(2 + 150, Hud(session).Texts(1).Rectangle.X)
-        Assert.Equal({2, 3}, {Control(session, "cboFontColor").Selected, Control(session, "cboFontName").Selected})
-        Assert.False(Control(session, "chkDoubleOutline").Checked)
+        Assert.Equal({2, 3}, {session.Control("cboFontColor").Selected, session.Control("cboFontName").Selected})
+        Assert.False(session.Control("chkDoubleOutline").Checked)
         Assert.DoesNotContain(Chat(session), Function(line) line.Contains("detected a new install"))
     End Sub
 
@@ -177,7 +173,7 @@ Public Class PluginTests
         session.Execute("type txtFontSize 25")
         session.Execute("type txtSpacing 401")
         Assert.Equal(14, Hud(session).Font.Size)
-        Assert.Equal("14", Control(session, "txtFontSize").Text)
+        Assert.Equal("14", session.Control("txtFontSize").Text)
         Assert.Equal(2 + 80, Hud(session).Texts.Last().Rectangle.X)
     End Sub
 

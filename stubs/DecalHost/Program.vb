@@ -129,10 +129,12 @@ Public Class HostSession
         Return String.Join(" ", words.Skip(first))
     End Function
 
-    Private Function Control(name As String) As Object
+    ''' <summary>The named control of a view the host holds.</summary>
+    Public Function Control(name As String) As Object
         For Each view In Host.Views.Values
-            If view.Controls(name) IsNot Nothing Then
-                Return view.Controls(name)
+            Dim found = view.Controls(name)
+            If found IsNot Nothing Then
+                Return found
             End If
         Next
         Throw New ArgumentException("no loaded view has a control " & name)
