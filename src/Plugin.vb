@@ -265,6 +265,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                     End Select
             End Select
         Catch ex As Exception
+            ErrorLogger(ex)
         End Try
     End Sub
 
