@@ -559,7 +559,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                 mWidth = CInt(soft.GetValue("Width", mWidth))
                 ' The saved Width excludes the column spacing, so it is added here, and only when
                 ' the key exists. With defaults, 260 + 80 gives 340. Width is never saved, and
-                ' later spacing changes do not alter mWidth.
+                ' later spacing changes move mWidth with them.
                 mWidth = mWidth + mNextColumnX
                 mHeight = CInt(soft.GetValue("Height", mHeight))
                 mDoubleFont = (1 = CInt(soft.GetValue("DoubleFont", 1)))
@@ -673,7 +673,11 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
         End If
         If mNextColumnX <> nsize Then
             txtSpacing.Text = CStr(nsize)
+            mWidth = mWidth + nsize - mNextColumnX
             mNextColumnX = nsize
+            If Not mHud Is Nothing Then
+                mHud.Region = New Rectangle(mHudPos.X, mHudPos.Y, mWidth, mHeight)
+            End If
             RenderHud()
         End If
     End Sub
