@@ -676,7 +676,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
             mWidth = mWidth + nsize - mNextColumnX
             mNextColumnX = nsize
             If Not mHud Is Nothing Then
-                mHud.Region = New Rectangle(mHudPos.X, mHudPos.Y, mWidth, mHeight)
+                mHud.Region = Me.Region
             End If
             RenderHud()
         End If
