@@ -233,12 +233,12 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                                 OnLoginCompleted()
                             End If
                         Case GA_SET_SINGLE_CHARACTEROPTION
-                            Dim Option1 As Integer = CInt(e.Message("key"))
+                            Dim optionKey As Integer = CInt(e.Message("key"))
                             ' The message only names the option that changed, so the flag is
                             ' flipped locally. It stays in step only if the login options seeded
                             ' the right starting value. Key 42 drives the leading flag and 43 the
                             ' fast flag.
-                            If Option1 = 42 Then
+                            If optionKey = 42 Then
                                 mLeadMissles = Not mLeadMissles
                                 If mtextout = True Then
                                     If mLeadMissles = True Then
@@ -248,7 +248,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                                     End If
                                 End If
                                 RenderHud()
-                            ElseIf Option1 = 43 Then
+                            ElseIf optionKey = 43 Then
                                 mFastMissles = Not mFastMissles
                                 If mtextout = True Then
                                     If mFastMissles = True Then
@@ -720,14 +720,14 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
             If Not view Is Nothing Then
 
                 'INJECT CONTROLREFERENCES
-                Dim param1 As Type = GetType(ControlReferenceAttribute)
+                Dim controlReferenceType As Type = GetType(ControlReferenceAttribute)
                 Dim fieldReferences As System.Reflection.FieldInfo
                 For Each fieldReferences In Me.GetType.GetFields(BindingFlags)
                     Dim fieldReferenceValue As Object = Nothing
-                    If Attribute.IsDefined(fieldReferences, param1) Then
-                        Dim attPWV As ControlReferenceAttribute = CType(System.Attribute.GetCustomAttribute(fieldReferences, param1), ControlReferenceAttribute)
-                        If (attPWV.ViewName = viewname) Then
-                            fieldReferenceValue = view.Controls(attPWV.Control)
+                    If Attribute.IsDefined(fieldReferences, controlReferenceType) Then
+                        Dim referenceAttribute As ControlReferenceAttribute = CType(System.Attribute.GetCustomAttribute(fieldReferences, controlReferenceType), ControlReferenceAttribute)
+                        If (referenceAttribute.ViewName = viewname) Then
+                            fieldReferenceValue = view.Controls(referenceAttribute.Control)
 
                             ' Field binding needs an exact type match. A control of any other type
                             ' leaves the field unset.
