@@ -360,7 +360,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                             Else
                                 ' Hover is only updated on moves outside a drag. A right-button
                                 ' press starts a drag only if the last move ended over the HUD.
-                                mMouseHovering = Me.Region.Contains(CType(mMousePos.X, Integer), CType(mMousePos.Y, Integer))
+                                mMouseHovering = Me.Region.Contains(mMousePos.X, mMousePos.Y)
                             End If
                         Case &H204 'WM_RBUTTONDOWN        
                             If mMouseHovering Then
@@ -629,13 +629,13 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
     Private Sub setcontrols()
 
         txtFontSize.Text = CStr(mBaseFontSize)
-        For i As Integer = 0 To cboFontName.Count - 1 Step 1
+        For i As Integer = 0 To cboFontName.Count - 1
             If mBaseFontName = cboFontName.Text(i) Then
                 cboFontName.Selected = i
                 Exit For
             End If
         Next
-        For i As Integer = 0 To cboFontColor.Count - 1 Step 1
+        For i As Integer = 0 To cboFontColor.Count - 1
             Dim acolor As Integer = Convert.ToInt32(cboFontColor.Data.Item(i).ToString, 16)
             ' Matching compares the stored RGB value. If nothing matches, the selection is left
             ' unchanged.
@@ -644,9 +644,9 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                 Exit For
             End If
         Next
-        For i As Integer = 0 To cboFontWeight.Count - 1 Step 1
+        For i As Integer = 0 To cboFontWeight.Count - 1
             Dim chrwght As Integer = Convert.ToInt32(cboFontWeight.Data.Item(i).ToString, 16)
-            If CType(mBaseFontweight, Integer) = chrwght Then
+            If mBaseFontweight = chrwght Then
                 cboFontWeight.Selected = i
                 Exit For
             End If
@@ -732,8 +732,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                             ' Field binding needs an exact type match. A control of any other type
                             ' leaves the field unset.
                             If fieldReferenceValue.GetType Is fieldReferences.FieldType Then
-                                Dim fValue As Object = Convert.ChangeType(fieldReferenceValue, fieldReferences.FieldType)
-                                fieldReferences.SetValue(Me, fValue)
+                                fieldReferences.SetValue(Me, fieldReferenceValue)
                             End If
                         End If
                     End If
@@ -743,7 +742,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                 Dim method As System.Reflection.MethodInfo
                 For Each method In Me.GetType.GetMethods(BindingFlags)
                     Dim atts As Object() = method.GetCustomAttributes(GetType(Decal.Adapter.ControlEventAttribute), False)
-                    Dim att As [Object]
+                    Dim att As Object
                     For Each att In atts
                         Try
                             Dim CEA As Decal.Adapter.ControlEventAttribute = CType(att, Decal.Adapter.ControlEventAttribute)
