@@ -487,7 +487,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                 Else
                     missles = "Arcing Missiles"
                 End If
-                WriteText(missles, mBaseFontColor, 0, r)
+                WriteText(missles, mBaseFontColor, WriteTextFormats.None, r)
 
                 If mLeadMissles Then
                     missles = "Leading Missiles"
@@ -498,7 +498,7 @@ Private Sub cboFontName_Change(ByVal sender As System.Object, ByVal e As Decal.A
                 ' With 80, it starts at x = 82 and is 256 wide in a 340-wide HUD.
                 r.X = r.X + mNextColumnX
                 r.Width = r.Width - mNextColumnX
-                WriteText(missles, mBaseFontColor, 0, r)
+                WriteText(missles, mBaseFontColor, WriteTextFormats.None, r)
 
             Catch ex As Exception
 
