@@ -168,8 +168,6 @@ Public Class ChatParserInterceptEventArgs
     Inherits EventArgs
 
     Public ReadOnly Property Text As String
-    ''' <summary>Set by a handler to keep the text from the game.</summary>
-    Public Property Eat As Boolean
 
     Public Sub New(text As String)
         Me.Text = text
